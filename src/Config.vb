@@ -12,6 +12,7 @@ Public Class Config
     ''' </summary>
     Private _ConfigPath As String = My.Application.Info.DirectoryPath
 
+    Private Const eConfig As String = "Config"
     Private Const eWorkingFolder As String = "WorkingFolder"
     Private Const eCustomers As String = "Customers"
     Private Const eCustomerCode As String = "CustomerCode"
@@ -117,14 +118,14 @@ Public Class Config
     Public Sub WriteConfig()
         Dim writer As XmlWriter = XmlWriter.Create(Path.Combine(_ConfigPath, "Config.xml"))
         Try
+            writer.WriteStartElement(eConfig)
             writer.WriteElementString(eWorkingFolder, _WorkingFolder)
-            writer.WriteEndElement()
 
-            writer.WriteElementString(eCustomers, "")
+            writer.WriteStartElement(eCustomers)
             For Each cust As String In _Customers
                 writer.WriteElementString(eCustomerCode, cust)
-                writer.WriteEndElement()
             Next
+            writer.WriteEndElement()
             writer.WriteEndElement()
 
             writer.Flush()
@@ -145,29 +146,28 @@ Public Class Config
                 If reader.IsStartElement() Then
                     eType = reader.LocalName
                     If eType = eWorkingFolder Then
-                        _WorkingFolder = reader.ReadElementContentAsString()
+                        _WorkingFolder = reader.ReadString()
 
                     ElseIf eType = eCustomers Then
                     ElseIf eType = eCustomerCode Then
                         ' The Customers wrapper takes no action, so each CustomerCode element adds
                         ' one entry wherever it appears.
-                        _Customers.Add(reader.ReadElementContentAsString())
+                        _Customers.Add(reader.ReadString())
 
                     ElseIf eType = eWarehouseCode Then
-                        _WarehouseCode = reader.ReadElementContentAsString()
+                        _WarehouseCode = reader.ReadString()
 
                     ElseIf eType = ePassword Then
-                        _Password = reader.ReadElementContentAsString()
+                        _Password = reader.ReadString()
 
                     ElseIf eType = eWebServiceEndpoint Then
-                        _WebServiceEndpoint = reader.ReadElementContentAsString()
+                        _WebServiceEndpoint = reader.ReadString()
 
                     ElseIf eType = eStaticFileName Then
-                        ' The attribute must be read first because ReadElementContentAsString
-                        ' moves the reader past the element. If Enabled is absent, this is
-                        ' Nothing.
+                        ' The attribute must be read first because ReadString moves the reader
+                        ' off the element. If Enabled is absent, this is Nothing.
                         _StaticFileNameEnabled = reader.GetAttribute(aStaticFileName)
-                        _StaticFileName = reader.ReadElementContentAsString()
+                        _StaticFileName = reader.ReadString()
 
                     End If
                 End If
