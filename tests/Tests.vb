@@ -91,4 +91,26 @@ Public Class TransferTests
         Assert.Empty(Directory.GetFiles(ServerFile("G1", "FromSite", "")))
     End Sub
 
+    <Fact>
+    Public Sub APassMovesFilesBothWaysAndAFailingSiteDoesNotStopTheOthers()
+        ' BAD is a file where its site folder should be, so its pass throws.
+        cfg.Customers.AddRange({"BAD", "P1", "P2"})
+        Directory.CreateDirectory(cfg.WorkingFolder)
+        File.WriteAllText(Path.Combine(cfg.WorkingFolder, "BAD"), "")
+        For Each SiteCode As String In {"P1", "P2"}
+            WebServices.UpdateSite(SiteCode, cfg)
+            File.WriteAllText(ServerFile(SiteCode, "FromSite", "order.xml"), SiteCode)
+            Directory.CreateDirectory(Path.Combine(cfg.WorkingFolder, SiteCode))
+            File.WriteAllText(Path.Combine(cfg.WorkingFolder, SiteCode, "out.txt"), SiteCode)
+        Next
+
+        Call New FileTransferService().RunPass(cfg)
+
+        For Each SiteCode As String In {"P1", "P2"}
+            Assert.Equal(SiteCode, File.ReadAllText(ServerFile(SiteCode, "ToSite", "out.txt")))
+            Assert.False(File.Exists(Path.Combine(cfg.WorkingFolder, SiteCode, "out.txt")))
+            Assert.Equal(SiteCode, File.ReadAllText(Path.Combine(cfg.WorkingFolder, SiteCode, "Orders", "order.xml")))
+        Next
+    End Sub
+
 End Class
