@@ -79,7 +79,7 @@ Public Module Server
     End Function
 
     Private Function SiteFolder(ByVal req As RequestBase, ByVal DestFolder As DestFolderType) As String
-        Return Path.Combine(_Store, Path.Combine(req.SiteCode, DestFolder.ToString()))
+        Return Path.Combine(_Store, req.SiteCode, DestFolder.ToString())
     End Function
 
     ''' <summary>The five calls, named as the proxy names them.</summary>
