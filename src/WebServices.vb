@@ -33,7 +33,6 @@ Public Class WebServices
     ''' </summary>
     Public Shared Sub UploadFile(ByVal FileName As String, ByVal SiteCode As String, ByVal cfg As Config)
         Dim fs As FileStream = Nothing
-        Dim OK As Boolean = False
 
         Try
             If Not File.Exists(FileName) Then
@@ -93,8 +92,6 @@ Public Class WebServices
         Dim ws As New FileTransferWSProxy.FileTransferMgmtWS
         Dim req As New FileTransferWSProxy.CustomerFileListRequest
         Dim resp As New FileTransferWSProxy.CustomerFileListResponse
-        Dim i As Integer = 0
-        Dim s As Boolean = False
 
         req.WarehouseCode = cfg.WarehouseCode
         req.WarehousePassword = cfg.Password
@@ -116,11 +113,10 @@ Public Class WebServices
         'loop through file list
         For j As Integer = 0 To resp.CustomerFileList.Length - 1
             'download file
-            s = DownloadFile(SiteCode, resp.CustomerFileList(j).FileName, cfg)
+            DownloadFile(SiteCode, resp.CustomerFileList(j).FileName, cfg)
 
             'add item to array
             Files(j) = resp.CustomerFileList(j).FileName
-            If s Then i += 1
         Next
 
         Return Files
