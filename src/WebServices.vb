@@ -200,8 +200,7 @@ Public Class WebServices
         Try
             'write file out to disk
             fs = File.Open(Name, FileMode.Create, FileAccess.Write)
-            Dim Len As Long = Content.Length
-            fs.Write(Content, 0, Len)
+            fs.Write(Content, 0, Content.Length)
             fs.Flush()
 
             Return True
